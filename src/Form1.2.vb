@@ -29,7 +29,7 @@ Partial Public Class Form1
     Private DeviceProperties As Dictionary(Of String, String)
 
     Private bMoveable As Boolean
-    Private Shared LogLock As Object
+    Private Shared LogLock As New Object
 
     Friend WithEvents WebBrowser1 As WebBrowser
     Friend WithEvents ButtonPanel As Panel
@@ -327,7 +327,7 @@ Partial Public Class Form1
         Return True
     End Function
 
-    Private Sub LaunchAtStartupToolStripMenuItem_Click(sender As Object, e As EventArgs)
+    Private Sub LaunchAtStartupToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LaunchAtStartupToolStripMenuItem.Click
         If AutoStart() = True Then
             AutoStartDisable()
             ' The check mark reflects the intended state. It is not read back, so a failed write
@@ -339,7 +339,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Public Sub WriteLog(LogText As String)
+    Public Shared Sub WriteLog(LogText As String)
         Try
             Console.WriteLine(LogText)
             Dim LogFileStream As StreamWriter
@@ -356,7 +356,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Private Sub WebBrowser1_NewWindow(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub WebBrowser1_NewWindow(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles WebBrowser1.NewWindow
         Try
             If Not WebBrowser1 Is Nothing Then
                 If Not WebBrowser1.Document Is Nothing Then
@@ -382,7 +382,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub WebBrowser1_Navigating(sender As Object, e As WebBrowserNavigatingEventArgs)
+    Private Sub WebBrowser1_Navigating(sender As Object, e As WebBrowserNavigatingEventArgs) Handles WebBrowser1.Navigating
         Try
             If Not WebBrowser1 Is Nothing Then
                 If Not WebBrowser1.Document Is Nothing Then

@@ -13,7 +13,7 @@ Partial Public Class Form1
     ''' Only a Windows shutdown gets past the first check. Every other close reason is cancelled, so
     ''' the form and its hub connection stay alive while hidden.
     ''' </summary>
-    Private Async Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Async Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If e.CloseReason <> CloseReason.WindowsShutDown Then
             'Unless Windows is shutting down, hide the form instead and close on firm request
             Me.WindowState = FormWindowState.Minimized
@@ -152,7 +152,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Async Sub ToolStripMenuItem2_Click(sender As Object, e As EventArgs)
+    Private Async Sub ToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem2.Click
         ' If GetURL throws, oldURL stays empty. It is only used in log text.
         Dim oldURL As String = ""
         Try

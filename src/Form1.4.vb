@@ -13,7 +13,7 @@ Imports System.Net.Security
 Partial Public Class Form1
 	Inherits System.Windows.Forms.Form
 
-	Private Async Sub SendTestNotificationToolStripMenuItem_Click(sender As Object, e As EventArgs)
+	Private Async Sub SendTestNotificationToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SendTestNotificationToolStripMenuItem.Click
 		Thread.Sleep(1000)
 		Try
 			' Only presence is checked, not state. The legacy connection wins when both are set.

@@ -28,10 +28,10 @@ Partial Public Class Form1
     Dim EditURLEnabled As Boolean
     Dim ForceNewURL As Boolean
 
-    Dim minPing As Integer
-    Dim maxPing As Integer
+    Dim minPing As Integer = 480000
+    Dim maxPing As Integer = 840000
 
-    Dim ShowButton As Boolean
+    Dim ShowButton As Boolean = True
 
     Dim TestNotificationEnabled As Boolean
     Dim LaunchAtStartupVisible As Boolean
@@ -39,20 +39,20 @@ Partial Public Class Form1
     Dim LaunchAtStartup As Boolean
     Dim ExitEnabled As Boolean
 
-    Dim ConfirmAcknowledge As Boolean
+    Dim ConfirmAcknowledge As Boolean = True
 
     Dim filedeviceid As String
     Dim fileserverurl As String
 
-    Public CloseDialogText As String
-    Public CloseDialogHeader As String
+    Public CloseDialogText As String = "Are you sure you want to exit?"
+    Public CloseDialogHeader As String = "Exit"
     Public NotificationCloseText As String
     Public NotificationCloseHeader As String
-    Public ConnectedText As String
-    Public ConnectingText As String
-    Public ReconnectingText As String
-    Public DisconnectedText As String
-    Public ServerURLText As String
+    Public ConnectedText As String = "Connected"
+    Public ConnectingText As String = "Connecting"
+    Public ReconnectingText As String = "Reconnecting"
+    Public DisconnectedText As String = "Disconnected"
+    Public ServerURLText As String = "Enter the notification server URL:"
     Public AcknowledgeAndCloseText As String
     Public ContextAbout As String
     Public ContextRecentNotifications As String
@@ -358,7 +358,7 @@ Partial Public Class Form1
         End Try
     End Function
 
-    Private Sub ContextMenuStrip1_Opening(sender As Object, e As CancelEventArgs)
+    Private Sub ContextMenuStrip1_Opening(sender As Object, e As CancelEventArgs) Handles ContextMenuStrip1.Opening
         Dim showChangeServer As Boolean = False
         If ToolStripMenuItem2.Visible = True Then
             showChangeServer = True
