@@ -52,9 +52,11 @@ Module Program
                                               .TryWebSockets = False, .ProtocolVersion = ctx.Request.Query("clientProtocol").ToString(),
                                               .TransportConnectTimeout = 5.0, .LongPollDelay = 0.0})
                                       End Function)
+        Dim streams As New ConcurrentDictionary(Of String, Channel(Of String))
         Dim stream As RequestDelegate = Async Function(ctx As HttpContext)
                                             Dim token As String = ctx.Request.Query("connectionToken").ToString()
                                             Dim messages = Channel.CreateUnbounded(Of String)()
+                                            streams(token) = messages
                                             Dim cursor As Integer = 0
                                             logic.Connected(token, Function(method, args)
                                                                        Dim message = New With {.C = CStr(Threading.Interlocked.Increment(cursor)),
@@ -82,7 +84,11 @@ Module Program
         app.Map("/signalr/start", Function(ctx As HttpContext) WriteJson(ctx, New With {.Response = "started"}))
         app.Map("/signalr/ping", Function(ctx As HttpContext) WriteJson(ctx, New With {.Response = "pong"}))
         app.Map("/signalr/abort", Function(ctx As HttpContext)
-                                      logic.Disconnected(ctx.Request.Query("connectionToken").ToString())
+                                      ' Ends the connection's event stream, which the client waits for when it stops.
+                                      Dim token As String = ctx.Request.Query("connectionToken").ToString()
+                                      Dim messages As Channel(Of String) = Nothing
+                                      If streams.TryRemove(token, messages) Then messages.Writer.TryComplete()
+                                      logic.Disconnected(token)
                                       Return Task.CompletedTask
                                   End Function)
         app.MapPost("/signalr/send", Async Function(ctx As HttpContext)

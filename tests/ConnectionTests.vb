@@ -1,0 +1,32 @@
+Imports Microsoft.AspNetCore.SignalR.Client
+Imports Notifications.Tests.TestHost
+
+Public Class ConnectionTests
+
+    <Fact>
+    Public Sub RegistersAtTheCoreHub()
+        Dim form As Form1 = StartForm(ServerUrl & "/notificationhub")
+        Try
+            Dim deviceId As String = OnUi(Function() CStr(form.GetDeviceID()))
+            Dim register As String = ServerLog().Split(ControlChars.Lf).Last(Function(line) line.Contains(deviceId))
+            Assert.Contains("""groups"":""testers""", register)
+            Assert.Contains("""device_name"":""" & Environment.MachineName, register)
+            Assert.Null(form.connection)
+            WaitFor("the tooltip", Function() OnUi(Function() form.NotifyIcon1.Text) = "Connected")
+            Assert.Equal(HubConnectionState.Connected, form.coreconnection.State)
+        Finally
+            StopForm(form)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FallsBackToTheClassicHub()
+        Dim form As Form1 = StartForm(ServerUrl)
+        Try
+            Assert.Null(form.coreconnection)
+            Assert.Equal(Microsoft.AspNet.SignalR.Client.ConnectionState.Connected, form.connection.State)
+        Finally
+            StopForm(form)
+        End Try
+    End Sub
+End Class
