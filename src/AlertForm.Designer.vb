@@ -64,7 +64,7 @@ Partial Class AlertForm
         Me.ButtonPanel.Location = New System.Drawing.Point(0, 540)
         Me.ButtonPanel.Margin = New System.Windows.Forms.Padding(4, 3, 4, 3)
         Me.ButtonPanel.Name = "ButtonPanel"
-        Me.ButtonPanel.Size = New System.Drawing.Size(1224, 115)
+        Me.ButtonPanel.Size = New System.Drawing.Size(1224, 60)
         Me.ButtonPanel.TabIndex = 4
         '
         'Label1
@@ -87,7 +87,7 @@ Partial Class AlertForm
         Me.CloseButton.FlatStyle = System.Windows.Forms.FlatStyle.System
         Me.CloseButton.Font = New System.Drawing.Font("Segoe UI", 9.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point)
         Me.CloseButton.ForeColor = System.Drawing.Color.FromArgb(CType(CType(64, Byte), Integer), CType(CType(64, Byte), Integer), CType(CType(64, Byte), Integer))
-        Me.CloseButton.Location = New System.Drawing.Point(200, 33)
+        Me.CloseButton.Location = New System.Drawing.Point(200, 7)
         Me.CloseButton.Margin = New System.Windows.Forms.Padding(4, 3, 4, 3)
         Me.CloseButton.Name = "CloseButton"
         Me.CloseButton.Size = New System.Drawing.Size(783, 43)
