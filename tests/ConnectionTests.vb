@@ -20,6 +20,21 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub RetryConnectsAndRegistersAgain()
+        Dim form As Form1 = StartForm(ServerUrl & "/notificationhub")
+        Try
+            Dim deviceId As String = OnUi(Function() CStr(form.GetDeviceID()))
+            Dim first = form.coreconnection
+            OnUi(Sub() form.RetryToolStripMenuItem.PerformClick())
+            WaitFor("a second Register", Function() ServerLog().Split(ControlChars.Lf).Count(Function(line) line.StartsWith("Register [""" & deviceId)) = 2)
+            Assert.NotSame(first, form.coreconnection)
+            Assert.Equal(HubConnectionState.Disconnected, first.State)
+        Finally
+            StopForm(form)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FallsBackToTheClassicHub()
         Dim form As Form1 = StartForm(ServerUrl)
         Try

@@ -69,14 +69,14 @@ Public NotInheritable Class TestHost
     End Function
 
     ''' <summary>Creates and shows Form1 on the UI thread, as the start does, and waits until it registered.</summary>
-    Public Shared Function StartForm(serverUrl As String) As Form1
+    Public Shared Function StartForm(serverUrl As String, Optional waitForRegister As Boolean = True) As Form1
         Dim deviceId As String = SetDevice(serverUrl)
         Dim form As Form1 = OnUi(Function()
                                      Dim f As New Form1()
                                      f.Show()
                                      Return f
                                  End Function)
-        WaitFor("Register of " & deviceId, Function() LogHas("Register", deviceId))
+        If waitForRegister Then WaitFor("Register of " & deviceId, Function() LogHas("Register", deviceId))
         Return form
     End Function
 
