@@ -40,7 +40,10 @@ Public Class ConnectionTests
         Try
             Assert.Null(form.coreconnection)
             Assert.Equal(Microsoft.AspNet.SignalR.Client.ConnectionState.Connected, form.connection.State)
+            Send("/send/params?ClientName=Classic")
+            WaitFor("the pushed parameter", Function() OnUi(Function() form.Text) = "Classic")
         Finally
+            Send("/send/params?ClientName=")
             StopForm(form)
         End Try
     End Sub
