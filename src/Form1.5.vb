@@ -44,7 +44,6 @@ Partial Public Class Form1
         AddHandler NetworkChange.NetworkAddressChanged, AddressOf NetworkAddressChangedCallback
         AddHandler NetworkChange.NetworkAvailabilityChanged, AddressOf NetworkAvailabilityChangedCallback
         StartConnection(True)
-        ReconnectTimer.Interval = GetRandom(minPing, maxPing)
         ReconnectTimer.Start()
     End Sub
 

@@ -9,7 +9,6 @@ Public Class MenuTests
         Try
             Send("/send/params?TestNotificationEnabled=True")
             WaitFor("the item", Function() OnUi(Function() form.SendTestNotificationToolStripMenuItem.Available))
-            Dim deviceId As String = OnUi(Function() CStr(form.GetDeviceID()))
             Dim before As Integer = ServerLog().Split(ControlChars.Lf).Count(Function(line) line.StartsWith("TestMessage"))
             OnUi(Sub() form.SendTestNotificationToolStripMenuItem.PerformClick())
             WaitFor("TestMessage", Function() ServerLog().Split(ControlChars.Lf).Count(Function(line) line.StartsWith("TestMessage")) > before)
