@@ -8,7 +8,7 @@ Public Class ConnectionTests
         Dim form As Form1 = StartForm(ServerUrl & "/notificationhub")
         Try
             Dim deviceId As String = OnUi(Function() CStr(form.GetDeviceID()))
-            Dim register As String = ServerLog().Split(ControlChars.Lf).Last(Function(line) line.Contains(deviceId))
+            Dim register As String = ServerLog().Last(Function(line) line.Contains(deviceId))
             Assert.Contains("""groups"":""testers""", register)
             Assert.Contains("""device_name"":""" & Environment.MachineName, register)
             Assert.Null(form.connection)
@@ -26,7 +26,7 @@ Public Class ConnectionTests
             Dim deviceId As String = OnUi(Function() CStr(form.GetDeviceID()))
             Dim first = form.coreconnection
             OnUi(Sub() form.RetryToolStripMenuItem.PerformClick())
-            WaitFor("a second Register", Function() ServerLog().Split(ControlChars.Lf).Count(Function(line) line.StartsWith("Register [""" & deviceId)) = 2)
+            WaitFor("a second Register", Function() LogCount("Register [""" & deviceId) = 2)
             Assert.NotSame(first, form.coreconnection)
             Assert.Equal(HubConnectionState.Disconnected, first.State)
         Finally

@@ -9,9 +9,9 @@ Public Class MenuTests
         Try
             Send("/send/params?TestNotificationEnabled=True")
             WaitFor("the item", Function() OnUi(Function() form.SendTestNotificationToolStripMenuItem.Available))
-            Dim before As Integer = ServerLog().Split(ControlChars.Lf).Count(Function(line) line.StartsWith("TestMessage"))
+            Dim before As Integer = LogCount("TestMessage")
             OnUi(Sub() form.SendTestNotificationToolStripMenuItem.PerformClick())
-            WaitFor("TestMessage", Function() ServerLog().Split(ControlChars.Lf).Count(Function(line) line.StartsWith("TestMessage")) > before)
+            WaitFor("TestMessage", Function() LogCount("TestMessage") > before)
             WaitFor("the test alert", Function() OpenForms().OfType(Of AlertForm)().Any(Function(a) a.Text = "Test notification"))
             OnUi(Sub()
                      For Each alert In Application.OpenForms.OfType(Of AlertForm)().ToList()
@@ -34,8 +34,8 @@ Public Class MenuTests
             AnswerDialog("OK", ServerUrl & "/notificationhub")
             WaitFor("the device to register at the new hub", Function() form.coreconnection IsNot Nothing AndAlso
                 form.coreconnection.State = Microsoft.AspNetCore.SignalR.Client.HubConnectionState.Connected AndAlso
-                ServerLog().Split(ControlChars.Lf).Count(Function(line) line.StartsWith("Register [""" & deviceId)) = 2)
-            Dim calls = ServerLog().Split(ControlChars.Lf).Where(Function(line) line.Contains(deviceId)).Select(Function(line) line.Split(" "c)(0))
+                LogCount("Register [""" & deviceId) = 2)
+            Dim calls = ServerLog().Where(Function(line) line.Contains(deviceId)).Select(Function(line) line.Split(" "c)(0))
             Assert.Equal({"Register", "UnRegister", "DisconnectMe", "Register"}, calls)
             Assert.Null(form.connection)
             Assert.Equal(ServerUrl & "/notificationhub", CStr(Registry.GetValue("HKEY_CURRENT_USER\Software\DalreVexDesktop", "SERVERURL", "")))

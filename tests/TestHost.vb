@@ -47,8 +47,13 @@ Public NotInheritable Class TestHost
         End While
     End Sub
 
-    Public Shared Function ServerLog() As String
-        Return New WebClient().DownloadString(ServerUrl & "/log")
+    ''' <summary>The hub calls that the stand-in server logged, one a line.</summary>
+    Public Shared Function ServerLog() As String()
+        Return New WebClient().DownloadString(ServerUrl & "/log").Split(ControlChars.Lf)
+    End Function
+
+    Public Shared Function LogCount(linePrefix As String) As Integer
+        Return ServerLog().Count(Function(line) line.StartsWith(linePrefix))
     End Function
 
     Public Shared Sub Send(pathAndQuery As String, Optional body As String = "")
@@ -56,7 +61,7 @@ Public NotInheritable Class TestHost
     End Sub
 
     Public Shared Function LogHas(method As String, deviceId As String) As Boolean
-        Return ServerLog().Split(ControlChars.Lf).Any(Function(line) line.StartsWith(method & " [""" & deviceId & """"))
+        Return LogCount(method & " [""" & deviceId & """") > 0
     End Function
 
     ''' <summary>The program's own settings in the registry, as a user or an installer sets them.</summary>
