@@ -51,9 +51,8 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' When confirm is True, the user is asked first, and answering No leaves the app running. The
-    ''' teardown sits inside the Try after DisconnectMe, so if that call throws, the error is only
-    ''' logged and the app stays open.
+    ''' When confirm is True, the user is asked first, and answering No leaves the app running. If
+    ''' DisconnectMe throws, the error is logged and the app still exits.
     ''' </summary>
     Private Async Sub CloseApp(confirm As Boolean)
         WriteLog("Application closing.")
@@ -73,29 +72,29 @@ Partial Public Class Form1
                         Try
                             Await _hub.Invoke("DisconnectMe", New String() {GetDeviceID()})
                             Thread.Sleep(2000)
-                            NotifyIcon1.Visible = False
-                            NotifyIcon1.Dispose()
-                            Me.Close()
-                            Me.Dispose()
-                            Application.Exit()
-                            Return
                         Catch ex As Exception
                             WriteLog("Exception when trying to disconnect after user dialog confirmation (DeviceID: " & GetDeviceID() & "). " & ex.Message)
                         End Try
-                    End If
-                Else
-                    Try
-                        Await _hub.Invoke("DisconnectMe", New String() {GetDeviceID()})
-                        Thread.Sleep(2000)
                         NotifyIcon1.Visible = False
                         NotifyIcon1.Dispose()
                         Me.Close()
                         Me.Dispose()
                         Application.Exit()
                         Return
+                    End If
+                Else
+                    Try
+                        Await _hub.Invoke("DisconnectMe", New String() {GetDeviceID()})
+                        Thread.Sleep(2000)
                     Catch ex As Exception
                         WriteLog("Exception when trying to disconnect. No user dialog confirmation shown. (DeviceID: " & GetDeviceID() & "). " & ex.Message)
                     End Try
+                    NotifyIcon1.Visible = False
+                    NotifyIcon1.Dispose()
+                    Me.Close()
+                    Me.Dispose()
+                    Application.Exit()
+                    Return
                 End If
             Else
                 ' When the connection is not connected, no server call is made.
@@ -115,29 +114,29 @@ Partial Public Class Form1
                         Try
                             Await coreconnection.InvokeAsync("DisconnectMe", GetDeviceID())
                             Thread.Sleep(2000)
-                            NotifyIcon1.Visible = False
-                            NotifyIcon1.Dispose()
-                            Me.Close()
-                            Me.Dispose()
-                            Application.Exit()
-                            Return
                         Catch ex As Exception
                             WriteLog("Exception when trying to disconnect after user dialog confirmation (DeviceID: " & GetDeviceID() & "). " & ex.Message)
                         End Try
-                    End If
-                Else
-                    Try
-                        Await coreconnection.InvokeAsync("DisconnectMe", GetDeviceID())
-                        Thread.Sleep(2000)
                         NotifyIcon1.Visible = False
                         NotifyIcon1.Dispose()
                         Me.Close()
                         Me.Dispose()
                         Application.Exit()
                         Return
+                    End If
+                Else
+                    Try
+                        Await coreconnection.InvokeAsync("DisconnectMe", GetDeviceID())
+                        Thread.Sleep(2000)
                     Catch ex As Exception
                         WriteLog("Exception when trying to disconnect. No user dialog confirmation shown. (DeviceID: " & GetDeviceID() & "). " & ex.Message)
                     End Try
+                    NotifyIcon1.Visible = False
+                    NotifyIcon1.Dispose()
+                    Me.Close()
+                    Me.Dispose()
+                    Application.Exit()
+                    Return
                 End If
             Else
                 Try
