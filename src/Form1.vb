@@ -289,7 +289,7 @@ Partial Public Class Form1
 
             ' Blue stays when neither connection exists or the state matches none below. The
             ' classic connection is checked first, so it decides the colour when both are set.
-            Dim icon As Icon = GetIcon("blue")
+            Dim icon As Icon = Nothing
 
             If Not connection Is Nothing Then
                 If connection.State = Microsoft.AspNet.SignalR.Client.ConnectionState.Connected Then
@@ -313,8 +313,12 @@ Partial Public Class Form1
                 End If
             End If
 
+            If icon Is Nothing Then icon = GetIcon("blue")
+            ' The form and the tray share one icon; the one they showed before is released.
+            Dim oldIcon As Icon = NotifyIcon1.Icon
             Me.Icon = icon
             NotifyIcon1.Icon = icon
+            If Not oldIcon Is Nothing Then oldIcon.Dispose()
         End If
     End Sub
 
