@@ -23,6 +23,7 @@ Public Class AlertForm
 
 
     Private Sub AlertForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        RemoveHandler Application.ThreadException, New ThreadExceptionEventHandler(AddressOf Form1.MyThreadExceptionHandler)
         AddHandler Application.ThreadException, New ThreadExceptionEventHandler(AddressOf Form1.MyThreadExceptionHandler)
 
         WebBrowser1.Dock = DockStyle.Fill
