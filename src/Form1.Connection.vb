@@ -159,7 +159,7 @@ Partial Public Class Form1
         If Not String.IsNullOrEmpty(ContextSettings) Then SettingsToolStripMenuItem.Text = ContextSettings
         If Not String.IsNullOrEmpty(ContextSendTestNotification) Then SendTestNotificationToolStripMenuItem.Text = ContextSendTestNotification
         If Not String.IsNullOrEmpty(ContextLaunchatStartup) Then LaunchAtStartupToolStripMenuItem.Text = ContextLaunchatStartup
-        If Not String.IsNullOrEmpty(ContextEditServerURL) Then ToolStripMenuItem2.Text = ContextEditServerURL
+        If Not String.IsNullOrEmpty(ContextEditServerURL) Then EditServerURLToolStripMenuItem.Text = ContextEditServerURL
         If Not String.IsNullOrEmpty(ContextExit) Then ExitToolStripMenuItem.Text = ContextExit
         If Not String.IsNullOrEmpty(ContextRetry) Then RetryToolStripMenuItem.Text = ContextRetry
 

@@ -30,7 +30,7 @@ Partial Class Form1
         Me.SettingsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.SendTestNotificationToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.LaunchAtStartupToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
-        Me.ToolStripMenuItem2 = New System.Windows.Forms.ToolStripMenuItem()
+        Me.EditServerURLToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.RetryToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ExitToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ReconnectTimer = New System.Windows.Forms.Timer(Me.components)
@@ -51,7 +51,7 @@ Partial Class Form1
         '
         'ContextMenuStrip1
         '
-        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.AboutToolStripMenuItem, Me.RecentNotificationsToolStripMenuItem, Me.SettingsToolStripMenuItem, Me.SendTestNotificationToolStripMenuItem, Me.LaunchAtStartupToolStripMenuItem, Me.ToolStripMenuItem2, Me.RetryToolStripMenuItem, Me.ExitToolStripMenuItem})
+        Me.ContextMenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.AboutToolStripMenuItem, Me.RecentNotificationsToolStripMenuItem, Me.SettingsToolStripMenuItem, Me.SendTestNotificationToolStripMenuItem, Me.LaunchAtStartupToolStripMenuItem, Me.EditServerURLToolStripMenuItem, Me.RetryToolStripMenuItem, Me.ExitToolStripMenuItem})
         Me.ContextMenuStrip1.Name = "ContextMenuStrip1"
         '
         'AboutToolStripMenuItem
@@ -84,11 +84,11 @@ Partial Class Form1
         Me.LaunchAtStartupToolStripMenuItem.Text = "Launch at startup"
         Me.LaunchAtStartupToolStripMenuItem.Visible = False
         '
-        'ToolStripMenuItem2
+        'EditServerURLToolStripMenuItem
         '
-        Me.ToolStripMenuItem2.Name = "ToolStripMenuItem2"
-        Me.ToolStripMenuItem2.Text = "Change server URL"
-        Me.ToolStripMenuItem2.Visible = False
+        Me.EditServerURLToolStripMenuItem.Name = "EditServerURLToolStripMenuItem"
+        Me.EditServerURLToolStripMenuItem.Text = "Change server URL"
+        Me.EditServerURLToolStripMenuItem.Visible = False
         '
         'RetryToolStripMenuItem
         '

@@ -151,7 +151,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Async Sub ToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem2.Click
+    Private Async Sub EditServerURLToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles EditServerURLToolStripMenuItem.Click
         ' If GetURL throws, oldURL stays empty. It is only used in log text.
         Dim oldURL As String = ""
         Try

@@ -10,7 +10,7 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Friend WithEvents NotifyIcon1 As NotifyIcon
-    Friend WithEvents ToolStripMenuItem2 As ToolStripMenuItem
+    Friend WithEvents EditServerURLToolStripMenuItem As ToolStripMenuItem
     Friend WithEvents ReconnectTimer As System.Windows.Forms.Timer
 
     Public connection As Microsoft.AspNet.SignalR.Client.HubConnection
@@ -364,7 +364,7 @@ Partial Public Class Form1
 
     Private Sub ContextMenuStrip1_Opening(sender As Object, e As CancelEventArgs) Handles ContextMenuStrip1.Opening
         Dim showChangeServer As Boolean = False
-        If ToolStripMenuItem2.Visible = True Then
+        If EditServerURLToolStripMenuItem.Visible = True Then
             showChangeServer = True
         Else
             showChangeServer = False
@@ -374,22 +374,22 @@ Partial Public Class Form1
         ' visible on later openings because the previous visibility is carried over.
         If My.Computer.Keyboard.CtrlKeyDown Then
 
-            ToolStripMenuItem2.Visible = True
+            EditServerURLToolStripMenuItem.Visible = True
         Else
-            ToolStripMenuItem2.Visible = showChangeServer
+            EditServerURLToolStripMenuItem.Visible = showChangeServer
         End If
 
         ' With no connection, or a disconnected one, EditURLEnabled decides visibility and
         ' overrides any Ctrl reveal.
         If connection Is Nothing And coreconnection Is Nothing Then
-            ToolStripMenuItem2.Visible = EditURLEnabled
+            EditServerURLToolStripMenuItem.Visible = EditURLEnabled
         ElseIf Not connection Is Nothing Then
             If connection.State = Microsoft.AspNet.SignalR.Client.ConnectionState.Disconnected Then
-                ToolStripMenuItem2.Visible = EditURLEnabled
+                EditServerURLToolStripMenuItem.Visible = EditURLEnabled
             End If
         ElseIf Not coreconnection Is Nothing Then
             If coreconnection.State = HubConnectionState.Disconnected Then
-                ToolStripMenuItem2.Visible = EditURLEnabled
+                EditServerURLToolStripMenuItem.Visible = EditURLEnabled
             End If
         End If
     End Sub
@@ -416,7 +416,7 @@ Partial Public Class Form1
                 If Not returnValue = "" Then
                     WriteRegistryValue("SERVERURL", returnValue)
                 Else
-                    ToolStripMenuItem2.Visible = EditURLEnabled
+                    EditServerURLToolStripMenuItem.Visible = EditURLEnabled
                 End If
                 ReconnectTimer.Start()
             End If

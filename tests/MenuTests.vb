@@ -29,8 +29,8 @@ Public Class MenuTests
         Try
             Dim deviceId As String = OnUi(Function() CStr(form.GetDeviceID()))
             Assert.NotNull(form.connection)
-            OnUi(Sub() form.ToolStripMenuItem2.Visible = True)
-            PostToUi(Sub() form.ToolStripMenuItem2.PerformClick())
+            OnUi(Sub() form.EditServerURLToolStripMenuItem.Visible = True)
+            PostToUi(Sub() form.EditServerURLToolStripMenuItem.PerformClick())
             AnswerDialog("OK", ServerUrl & "/notificationhub")
             WaitFor("the device to register at the new hub", Function() form.coreconnection IsNot Nothing AndAlso
                 form.coreconnection.State = Microsoft.AspNetCore.SignalR.Client.HubConnectionState.Connected AndAlso
@@ -55,7 +55,7 @@ Public Class MenuTests
                 OnUi(Sub()
                          form.SetParam("EditURLEnabled", allowed.ToString())
                          form.ContextMenuStrip1.Show(0, 0)
-                         Assert.Equal(allowed, form.ToolStripMenuItem2.Available)
+                         Assert.Equal(allowed, form.EditServerURLToolStripMenuItem.Available)
                          form.ContextMenuStrip1.Close()
                      End Sub)
             Next
