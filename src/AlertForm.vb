@@ -62,13 +62,12 @@ Public Class AlertForm
     End Sub
 
     Public Sub TriggerCloseWindow(Optional prompt As Boolean = True)
-
-            ' Audio stops even if the user then answers No.
-            My.Computer.Audio.Stop()
+        ' Audio stops even if the user then answers No.
+        My.Computer.Audio.Stop()
 
         If prompt Then
             If ConfirmAcknowledge = True Then
-                Dim Result As Integer = MessageBox.Show(NotificationCloseText, NotificationCloseHeader, MessageBoxButtons.YesNo)
+                Dim Result As DialogResult = MessageBox.Show(NotificationCloseText, NotificationCloseHeader, MessageBoxButtons.YesNo)
                 If Result = DialogResult.Yes Then
                     WebBrowser1.DocumentText = "<!doctype html><html><head><title></title></head><body></body></html>"
                     AutocloseTimer.Stop()
@@ -78,7 +77,7 @@ Public Class AlertForm
                 WebBrowser1.DocumentText = "<!doctype html><html><head><title></title></head><body></body></html>"
                 AutocloseTimer.Stop()
                 CloseWindow()
-                End If
+            End If
         Else
             WebBrowser1.DocumentText = "<!doctype html><html><head><title></title></head><body></body></html>"
             AutocloseTimer.Stop()
@@ -196,17 +195,17 @@ Public Class AlertForm
     ''' <summary>
     ''' Shared lock, so all alert windows take turns appending to the log file.
     ''' </summary>
-    Private Shared LogLock3 As New Object
+    Private Shared LogLock As New Object
 
     Public Sub WriteLog(LogText As String)
         Try
             Console.WriteLine(LogText)
-            SyncLock (LogLock3)
+            SyncLock LogLock
                 Dim LogTextFile As System.IO.StreamWriter
                 ' Month and day are not zero-padded, so March gives "-3-". If the folder is
                 ' missing, AppendText throws and the entry is lost.
-                LogTextFile = System.IO.File.AppendText(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\DalreVexDesktop\Log-" & CStr(DateTime.Now.Year) & "-" & CStr(DateTime.Now.Month) & "-" & CStr(DateTime.Now.Day) & ".log")
-                LogTextFile.WriteLine(CStr(DateTime.Now) & " - " & LogText)
+                LogTextFile = System.IO.File.AppendText(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\DalreVexDesktop\Log-" & DateTime.Now.Year & "-" & DateTime.Now.Month & "-" & DateTime.Now.Day & ".log")
+                LogTextFile.WriteLine(DateTime.Now & " - " & LogText)
                 LogTextFile.Close()
             End SyncLock
         Catch ex As Exception
