@@ -16,7 +16,6 @@ Imports Microsoft.AspNetCore.Http.Connections
 Imports Microsoft.AspNetCore.Http.Connections.Client
 Imports Microsoft.AspNet.SignalR.Client
 Imports System.ComponentModel
-Imports Microsoft.WindowsAPICodePack
 
 
 Partial Public Class Form1

@@ -6,7 +6,6 @@ Imports System.Windows.Threading
 Imports Microsoft.AspNet.SignalR.Client
 Imports Microsoft.AspNetCore.SignalR.Client
 Imports Microsoft.VisualBasic.ApplicationServices
-Imports Microsoft.WindowsAPICodePack.Dialogs
 Imports Microsoft.Win32
 Imports System.Net.Security
 
