@@ -105,23 +105,19 @@ Partial Public Class Form1
             WriteLog("Exception trying to access device IP address list: " & ex.Message)
         End Try
     End Function
-    Public Function GetGroups() 'firsr we check for group in file and return that
-        'then registery
+    Public Function GetGroups() 'first we check for group in file and return that
+        'then registry
         Try
-            Dim l_filegroups As String = ""
             ' A value from the file takes priority over the registry (HKCU, then HKLM). Any
             ' failure yields "".
-            If Not filegroups = "" Then
-                l_filegroups = filegroups
-            End If
-            If l_filegroups = "" Then
+            If filegroups = "" Then
                 If ReadRegistryValue("GROUPS") = "" Then
                     Return ""
                 Else
                     Return ReadRegistryValue("GROUPS")
                 End If
             Else
-                Return l_filegroups
+                Return filegroups
             End If
 
 
@@ -130,21 +126,16 @@ Partial Public Class Form1
         End Try
     End Function
     Public Function GetAdditionalGroups() 'first we check for group in file and return that
-        'then registery
+        'then registry
         Try
-
-            Dim l_fileadditionalgroups As String = ""
-            If Not fileadditionalgroups = "" Then
-                l_fileadditionalgroups = fileadditionalgroups
-            End If
-            If l_fileadditionalgroups = "" Then
+            If fileadditionalgroups = "" Then
                 If ReadRegistryValue("ADDITIONALGROUPS") = "" Then
                     Return ""
                 Else
                     Return ReadRegistryValue("ADDITIONALGROUPS")
                 End If
             Else
-                Return l_fileadditionalgroups
+                Return fileadditionalgroups
             End If
 
 
@@ -153,20 +144,16 @@ Partial Public Class Form1
         End Try
     End Function
     Public Function GetProfile() 'first we check for profile in file and return that
-        'then registery
+        'then registry
         Try
-            Dim l_fileprofile As String = ""
-            If Not fileprofile = "" Then
-                l_fileprofile = fileprofile
-            End If
-            If l_fileprofile = "" Then
+            If fileprofile = "" Then
                 If ReadRegistryValue("PROFILE") = "" Then
                     Return ""
                 Else
                     Return ReadRegistryValue("PROFILE")
                 End If
             Else
-                Return l_fileprofile
+                Return fileprofile
             End If
         Catch ex As Exception
             Return ""
@@ -429,8 +416,7 @@ Partial Public Class Form1
     Public Function httprequest(thisurl As String) As String
         Try
             Dim client As WebClient = New WebClient()
-            Dim reqstring = thisurl
-            Dim obj = client.DownloadData(reqstring)
+            Dim obj = client.DownloadData(thisurl)
             ' The body is decoded as UTF-8 whatever the response declares. A failure returns "",
             ' which cannot be told apart from an empty body.
             Return New UTF8Encoding().GetString(obj)
@@ -443,25 +429,25 @@ Partial Public Class Form1
         Try
             Dim mgmtScope As ManagementScope
 
-            Dim mgntOptions As ConnectionOptions = New ConnectionOptions()
-            mgntOptions.EnablePrivileges = True
-            mgntOptions.Impersonation = ImpersonationLevel.Impersonate
-            mgntOptions.Authentication = AuthenticationLevel.PacketPrivacy
+            Dim mgmtOptions As ConnectionOptions = New ConnectionOptions()
+            mgmtOptions.EnablePrivileges = True
+            mgmtOptions.Impersonation = ImpersonationLevel.Impersonate
+            mgmtOptions.Authentication = AuthenticationLevel.PacketPrivacy
 
             ' The scope string is appended to "\\.", so it must start with a backslash, e.g.
             ' "\root\cimv2". The connection is always to the local machine.
-            mgmtScope = New ManagementScope("\\." & scope, mgntOptions)
+            mgmtScope = New ManagementScope("\\." & scope, mgmtOptions)
             mgmtScope.Connect()
             Dim mgmtQueryObject As ObjectQuery = New ObjectQuery(query)
             Dim mgmtSearcher As ManagementObjectSearcher = New ManagementObjectSearcher(mgmtScope, mgmtQueryObject)
             Dim mgmtCollection As ManagementObjectCollection = mgmtSearcher.Get()
 
-            For Each mgntObject As ManagementObject In mgmtCollection
+            For Each mgmtObject As ManagementObject In mgmtCollection
 
-                If Not mgntObject.GetPropertyValue(propertyname) Is Nothing Then
+                If Not mgmtObject.GetPropertyValue(propertyname) Is Nothing Then
 
                     ' The first object with a non-null value wins.
-                    Return mgntObject.GetPropertyValue(propertyname).ToString
+                    Return mgmtObject.GetPropertyValue(propertyname).ToString
 
 
                 End If
