@@ -280,10 +280,10 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Delegate Sub updateIconsCallback()
+    Private Delegate Sub UpdateIconsCallback()
     Public Sub UpdateIcons()
         If InvokeRequired Then
-            Dim d As New updateIconsCallback(AddressOf UpdateIcons)
+            Dim d As New UpdateIconsCallback(AddressOf UpdateIcons)
             Invoke(d)
         Else
 
@@ -429,13 +429,7 @@ Partial Public Class Form1
     ''' motherboard ID.
     ''' </summary>
     Public Function GetDeviceID()
-        Dim returnValue As String = ""
-
-        If Not filedeviceid = "" Then
-            returnValue = filedeviceid
-        End If
-
-        If returnValue = "" Then
+        If filedeviceid = "" Then
             If ReadRegistryValue("DEVICEID") = "" Then
                 Dim MBID As String = GetMotherboardID()
                 ' Rejects placeholder IDs made only of "F" and "-". For example, "FFFF-FFFF"
@@ -456,7 +450,7 @@ Partial Public Class Form1
                 Return ReadRegistryValue("DEVICEID")
             End If
         Else
-            Return returnValue
+            Return filedeviceid
         End If
     End Function
 
