@@ -179,7 +179,7 @@ Partial Public Class Form1
         End If
         ReconnectTimer.Interval = GetRandom(minPing, maxPing)
 
-        If LaunchAtStartup And Not AutoStart() Then AutoStartEnable()
+        If LaunchAtStartup AndAlso Not AutoStart() Then AutoStartEnable()
         LaunchAtStartupToolStripMenuItem.Checked = AutoStart()
     End Sub
 
